@@ -86,7 +86,7 @@ Public Class clsMT4EMail
     Public Shared Function SendMail2(ByVal Email As EmailDef) As Object
         'Returns 1 if success or 0 on failure
         Try
-            Dim Mail As New System.Net.Mail.MailMessage
+            Using Mail As New System.Net.Mail.MailMessage
             With Mail
                 .From = New System.Net.Mail.MailAddress(Email.EmailFromAddress, Email.EmailFromName)
                 Dim ToAddresses() As String = SplitList(Email.EmailToAddress)
@@ -122,11 +122,13 @@ Public Class clsMT4EMail
                     Dim AttachmentFiles() As String = SplitList(Email.AttachmentFile)
                     Dim AttIndex As Integer
                     For AttIndex = 0 To AttachmentFiles.Length - 1
-                        .Attachments.Add(New Attachment(AttachmentFiles(AttIndex)))
+                        If Trim(AttachmentFiles(AttIndex)) <> "" Then
+                            .Attachments.Add(New Attachment(Trim(AttachmentFiles(AttIndex))))
+                        End If
                     Next
                 End If
 
-                Dim Smtp As New System.Net.Mail.SmtpClient(Email.SMTPServer, Email.SMTPPort)
+                Using Smtp As New System.Net.Mail.SmtpClient(Email.SMTPServer, Email.SMTPPort)
                 ' Credentials are set only when a username is given. With no username, no
                 ' credentials are set and the password is not used.
                 If Email.SMTPUsername <> "" Then
@@ -134,6 +136,7 @@ Public Class clsMT4EMail
                 End If
                 Smtp.EnableSsl = Email.UseSSL
                 Smtp.Send(Mail)
+                End Using
 
                 ' Disposing releases the attachment files after sending. Any error here is
                 ' swallowed, so a sent message is still reported as accepted.
@@ -144,6 +147,7 @@ Public Class clsMT4EMail
                 Catch ex As Exception
                 End Try
             End With
+            End Using
             ' Flags = 1 suppresses only the success entry. Failures are always logged.
             If Email.Flags <> 1 Then WriteToEventLog("Message with subject '" & Email.Subject & "' was accepted for delivery")
             Return 1
@@ -175,6 +179,8 @@ Public Class clsMT4EMail
         End If
     End Function
 
+    ' Lets one thread at a time append to the daily log.
+    Private Shared LogLock As New Object
     ''' <summary>
     ''' Never throws. Returns False if the folder or file cannot be written.
     ''' </summary>
@@ -193,9 +199,11 @@ Public Class clsMT4EMail
             ' Each local calendar day gets its own file in yyyyMMdd form. Entries are appended,
             ' with a tab between the timestamp and the text.
             Dim logFile As String = logFolder & "\MT4-Email." & Format(Now, "yyyyMMdd") & ".tsv"
+            SyncLock LogLock
             Using sw As StreamWriter = New StreamWriter(logFile, True)
                 sw.WriteLine(Now.ToString & vbTab & Entry)
             End Using
+            End SyncLock
             Return True
         Catch ex As Exception
             Return False

@@ -25,6 +25,28 @@ Public Class clsMT4EMailTests
         Loop
     End Sub
 
+    ' Takes one message over SMTP and returns its data. netDumbster drops messages with attachments
+    ' under Mono, so those are sent here.
+    Private Shared Function ReceiveOne(ByVal Listener As Net.Sockets.TcpListener) As String
+        Using Client As Net.Sockets.TcpClient = Listener.AcceptTcpClient(), Reader As New IO.StreamReader(Client.GetStream()), _
+              Writer As New IO.StreamWriter(Client.GetStream()) With {.AutoFlush = True, .NewLine = vbCrLf}
+            Dim Data As New Text.StringBuilder, Line As String, InData As Boolean = False
+            Writer.WriteLine("220 ready")
+            Do
+                Line = Reader.ReadLine()
+                If InData Then
+                    InData = (Line <> ".")
+                    If InData Then Data.AppendLine(Line) Else Writer.WriteLine("250 OK")
+                ElseIf Line.StartsWith("DATA") Then
+                    InData = True : Writer.WriteLine("354 go on")
+                Else
+                    Writer.WriteLine(If(Line.StartsWith("QUIT"), "221 bye", "250 OK"))
+                End If
+            Loop Until Line.StartsWith("QUIT")
+            Return Data.ToString()
+        End Using
+    End Function
+
     Private Function Message(ByVal Subject As String) As clsMT4EMail.EmailDef
         Return New clsMT4EMail.EmailDef With {.SMTPServer = "127.0.0.1", .SMTPPort = Server.Configuration.Port, _
             .EmailFromAddress = "me@example.test", .EmailToAddress = "ann@example.test", _
@@ -78,6 +100,19 @@ Public Class clsMT4EMailTests
         Assert.Contains("content-type: text/html", Got.Data.ToLower())
         Assert.Contains("<b>Hello</b>", Got.Data)
         Assert.Contains("Message with subject '" & Mail.Subject & "' was accepted for delivery", LogText())
+
+        ' Attachment paths are trimmed, and an empty one after a trailing separator is skipped.
+        Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Listener.Start()
+        Dim Received As Task(Of String) = Task.Run(Function() ReceiveOne(Listener))
+        Dim FileA As String = IO.Path.GetTempFileName(), FileB As String = IO.Path.GetTempFileName()
+        Mail = Message("Attachments")
+        Mail.SMTPPort = CType(Listener.LocalEndpoint, Net.IPEndPoint).Port
+        Mail.AttachmentFile = FileA & "; " & FileB & ";"
+        Assert.Equal(1, clsMT4EMail.SendMail2(Mail))
+        Listener.Stop()
+        Assert.Contains("filename=" & IO.Path.GetFileName(FileA), Received.Result)
+        Assert.Contains("filename=" & IO.Path.GetFileName(FileB), Received.Result)
     End Sub
 
     <Fact>
