@@ -26,10 +26,9 @@ Public Class Form1
     End Sub
 
     Private Sub SendButton_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Dim b As List(Of TextBox) = Boxes
-        Dim Result As Integer = New clsMT4EMail().SendMail(b(0).Text, Val(b(1).Text), b(2).Text, b(3).Text, Val(b(4).Text), _
-                                                           b(5).Text, b(6).Text, b(7).Text, b(8).Text, b(9).Text, b(10).Text, _
-                                                           b(11).Text, b(12).Text, Val(b(13).Text), b(14).Text, Val(b(15).Text))
+        Dim Result As Integer = New clsMT4EMail().SendMail(Boxes(0).Text, Val(Boxes(1).Text), Boxes(2).Text, Boxes(3).Text, Val(Boxes(4).Text), _
+                                                           Boxes(5).Text, Boxes(6).Text, Boxes(7).Text, Boxes(8).Text, Boxes(9).Text, Boxes(10).Text, _
+                                                           Boxes(11).Text, Boxes(12).Text, Val(Boxes(13).Text), Boxes(14).Text, Val(Boxes(15).Text))
         Text = "EmailClient - SendMail returned " & Result
     End Sub
 End Class
